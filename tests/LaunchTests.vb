@@ -1,4 +1,3 @@
-' Each test runs the built XLaunch.exe with mono in a fresh install folder: XLaunch.exe, Updates/, Temp/.
 Public Class LaunchTests
     Private Shared ReadOnly Root As String = AppContext.BaseDirectory & "../../../../"
     Private Shared ReadOnly Stub As String = Root & "stubs/XPanel/bin/Debug/net48/XPanel.exe"
@@ -10,7 +9,6 @@ Public Class LaunchTests
         Directory.CreateDirectory(Dir & "/Temp")
     End Sub
 
-    ' Runs XLaunch until it ends, pressing Return on its message boxes; tells whether one showed.
     Private Function Launch() As Boolean
         Dim info As New ProcessStartInfo("mono", "XLaunch.exe") With {.WorkingDirectory = Dir}
         info.Environment("MONO_IOMAP") = "all"
@@ -26,7 +24,6 @@ Public Class LaunchTests
         Throw New TimeoutException("XLaunch did not end")
     End Function
 
-    ' XLaunch does not wait for XPanel, so its log line is awaited.
     Private Function Log() As String
         For i = 1 To 50
             If File.Exists(Dir & "/XPanel.log") AndAlso File.ReadAllText(Dir & "/XPanel.log") <> "" Then Return File.ReadAllText(Dir & "/XPanel.log")
