@@ -42,11 +42,18 @@ Module Main
                         If System.IO.File.Exists(RollBackFolder & "XPanel.exe") Then
                             System.IO.File.Delete(RollBackFolder & "XPanel.exe")
                         End If
-                        System.IO.File.Move(DestinationFolder & "XPanel.exe", RollBackFolder & "XPanel.exe")
+                        System.IO.Directory.CreateDirectory(RollBackFolder)
+                        If System.IO.File.Exists(DestinationFolder & "XPanel.exe") Then System.IO.File.Move(DestinationFolder & "XPanel.exe", RollBackFolder & "XPanel.exe")
                         If System.IO.File.Exists(DestinationFolder & "XPanel.exe") Then
                             System.IO.File.Delete(DestinationFolder & "XPanel.exe")
                         End If
-                        System.IO.File.Move(UpdateFolder & "XPanel.exe", DestinationFolder & "XPanel.exe")
+                        Try
+                            System.IO.File.Move(UpdateFolder & "XPanel.exe", DestinationFolder & "XPanel.exe")
+                        Catch
+                            System.IO.File.Delete(DestinationFolder & "XPanel.exe")
+                            System.IO.File.Move(RollBackFolder & "XPanel.exe", DestinationFolder & "XPanel.exe")
+                            Throw
+                        End Try
 
                     End If
 
