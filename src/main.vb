@@ -11,7 +11,6 @@ Module Main
         Dim XPanel As Process
         Try
             XPanel = New Process
-            XPanel = New Process
             With XPanel.StartInfo
                 .FileName = "XPanel.exe"
                 .WorkingDirectory = Application.StartupPath
