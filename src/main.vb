@@ -19,7 +19,7 @@ Module Main
             XPanel.Start()
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -61,7 +61,7 @@ Module Main
             End If
 
         Catch ex As Exception
-            MsgBox(ex.Message.ToString)
+            MsgBox(ex.Message)
         End Try
 
     End Function
