@@ -1,4 +1,4 @@
-Imports system.io
+Imports System.IO
 Module Main
 
     Sub main()
